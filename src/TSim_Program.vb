@@ -739,6 +739,7 @@ Module TSim_Program
             pRcv = 0
             pTot = 0
             pRcvr = 0
+            pTrk = 0
 
             aCur = 0
             teTrn = 0

@@ -174,6 +174,7 @@ Public Class RunTests
             If x(12) > 0 Then Assert.Equal(rbt, x(11), 3)
             If x(13) > 0 Then Assert.Equal(dbt, x(12), 3)
             Assert.Equal(0.9 * x(11), x(22), 1)
+            If x(9) = 0 Then Assert.Equal(0.0, x(15)) ' no track power on a braking or coasting step
         Next
 
         Dim noRegen As New Run(("TrainData.csv", 2, 17, "0"))
