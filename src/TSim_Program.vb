@@ -1133,7 +1133,7 @@ Module TSim_Program
         Dim fb As Single
         Dim fc As Single
         Dim idxs As Integer
-        Dim vKmph As Single
+        Dim vMph As Single
         Dim grd As Single
         Dim nAxle As Integer
         Dim cd As Single
@@ -1142,7 +1142,7 @@ Module TSim_Program
         idx = jCur
         rTrn = 0
         ' Converts ft/s to miles per hour. For example, 88 ft/s gives 60.
-        vKmph = vCur * 60 / 88
+        vMph = vCur * 60 / 88
         For idxs = 1 To nUnit
             uType = Unit(idxs).uType
             wGros = Unit(idxs).wGros
@@ -1166,7 +1166,7 @@ Module TSim_Program
             cd = Prof(idx).cVal
             ' Resistance per ton from axle load, speed and the unit's a, b and c terms. The next
             ' line scales it by wGros / 2, which undoes the doubling applied to weights at input.
-            fa = 1.3 + (29 / (wGros / nAxle)) + (bVal * vKmph) + ((aVal * cVal * vKmph ^ 2) / wGros)
+            fa = 1.3 + (29 / (wGros / nAxle)) + (bVal * vMph) + ((aVal * cVal * vMph ^ 2) / wGros)
             fa = fa * (wGros / 2) / 1000       '(Sometimes loc is less than zero)
             ' Grade is held as a fraction, so this is weight times slope.
             fb = wGros * grd
