@@ -673,7 +673,7 @@ Module TSim_Program
         Dim uPtrn As Single
         Dim teMax As Single
         Dim jdx As Integer
-        Dim oldPtrk As Single
+        Dim pBrk As Single
         Dim phold As Single
         Dim thFlag As Integer
         Dim ccFlag As Integer
@@ -745,7 +745,7 @@ Module TSim_Program
             teTrn = 0
             phold = 0
             teNet = 0
-            oldPtrk = 0
+            pBrk = 0
             rbCur = 0
             dbCur = 0
             fbCur = 0
@@ -851,7 +851,7 @@ Module TSim_Program
             Else
 
                 ' Calculate Regenerative Braking Power
-                oldPtrk = -(teObj * vCur) / kwFac
+                pBrk = -(teObj * vCur) / kwFac
 
                 teTrn = 0
                 notch = 0
@@ -864,14 +864,14 @@ Module TSim_Program
                 Next
 
                 ' First check RB
-                If oldPtrk > 0 Then
+                If pBrk > 0 Then
                     If rbtMax > 0 Then
-                        If oldPtrk > rbtMax Then
+                        If pBrk > rbtMax Then
                             rbCur = rbtMax
                         Else
-                            rbCur = oldPtrk
+                            rbCur = pBrk
                         End If
-                        oldPtrk = max(oldPtrk - rbCur, 0)            ' Just RB
+                        pBrk = max(pBrk - rbCur, 0)            ' Just RB
 
                     End If
                 End If
@@ -879,28 +879,28 @@ Module TSim_Program
                 ' Then check DB
                 '
 
-                If oldPtrk > 0 Then
+                If pBrk > 0 Then
                     If dbtMax > 0 Then
-                        If oldPtrk > dbtMax Then
+                        If pBrk > dbtMax Then
                             dbCur = dbtMax
                         Else
-                            dbCur = oldPtrk
+                            dbCur = pBrk
                         End If
 
-                        oldPtrk = max(oldPtrk - dbCur, 0)        ' If DB exist reduce said DB
+                        pBrk = max(pBrk - dbCur, 0)        ' If DB exist reduce said DB
                     End If
                 End If
 
                 ' Calculate Friction Brake Value=====================
 
-                If oldPtrk > 0 Then
-                    fbCur = oldPtrk
+                If pBrk > 0 Then
+                    fbCur = pBrk
                 Else
                     fbCur = 0
 
                 End If
 
-                oldPtrk = 0
+                pBrk = 0
                 teTrn = 0
                 notch = 0
                 'Stop calculating force due to braking
