@@ -678,7 +678,7 @@ Module TSim_Program
         Dim thFlag As Integer
         Dim ccFlag As Integer
         Dim eDsl As Single
-        Dim zdelay As Single
+        Dim dGap As Single
 
         dt = dtNom
 
@@ -760,11 +760,11 @@ Module TSim_Program
             ccFlag = Prof(jCur).cFlg
             vMax = Prof(jCur + 1).vMax
             dNxt = Prof(jCur + 1).dVal
-            zdelay = max(0, dNxt - dCur)
+            dGap = max(0, dNxt - dCur)
 
             ' Set Up Maximum Acceleration Ang capable of deccelerating to meet next limit
             '       
-            aObj = (vMax ^ 2 - vCur ^ 2) / (2 * zdelay + 1)
+            aObj = (vMax ^ 2 - vCur ^ 2) / (2 * dGap + 1)
             If aObj > aMax Then aObj = aMax
             ' bMax is negative, so this lets the target braking run up to 20% beyond bMax.
             If aObj < 1.2 * bMax Then aObj = 1.2 * bMax
@@ -913,7 +913,7 @@ Module TSim_Program
             '===================================================
 
             If vCur >= vMax Then
-                aCur = (vMax ^ 2 - vCur ^ 2) / (2 * zdelay + 1)
+                aCur = (vMax ^ 2 - vCur ^ 2) / (2 * dGap + 1)
                 If aCur < 1.2 * bMax Then aCur = 1.2 * bMax
             Else
                 'Find Net Force ( Found by G X TOTON for 1% grade)
