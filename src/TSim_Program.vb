@@ -711,7 +711,7 @@ Module TSim_Program
         ' MaxLengthLoop
         '
         Do While dCur <= dMax
-            ' IF dCur rightMeter beyond the start of the next profile segment increment the index.
+            ' If dCur is beyond the start of the next profile segment increment the index.
             Do Until Prof(jCur).vMax > 0 And dCur >= Prof(jCur).dVal And dCur <= Prof(jCur + 1).dVal
                 jCur = jCur + 1
 
@@ -779,7 +779,7 @@ Module TSim_Program
                 ' Notch search starts from last step's notch and moves one notch per pass. It
                 ' stops when teObj lies above the previous notch's effort and at or below this
                 ' one's, or when it hits notch 0 or maxNtch.
-                Do While 0 = 0
+                Do
                     '
                     ' TThe following section asigns tractive effort to each of the
                     ' locomotives and power units in the consist      '
